@@ -12,10 +12,14 @@
 #include <sys/ioctl.h>
 #include <unistd.h>
 
-static int held_open(const char *name, const char *path, int flags, va_list args)
+int open(const char *path, int flags, ...)
 {
-    int (*real)(const char *, int, ...) = (int (*)(const char *, int, ...))dlsym(RTLD_NEXT, name);
-    int fd = real(path, flags, va_arg(args, int));
+    va_list args;
+    va_start(args, flags);
+    int mode = va_arg(args, int);
+    va_end(args);
+    int (*real)(const char *, int, ...) = (int (*)(const char *, int, ...))dlsym(RTLD_NEXT, "open");
+    int fd = real(path, flags, mode);
     if (fd >= 0 && strncmp(path, "/dev/tty", 8) == 0 && path[8] && flock(fd, LOCK_EX | LOCK_NB) != 0) {
         close(fd);
         errno = EBUSY;
@@ -24,23 +28,7 @@ static int held_open(const char *name, const char *path, int flags, va_list args
     return fd;
 }
 
-int open(const char *path, int flags, ...)
-{
-    va_list args;
-    va_start(args, flags);
-    int fd = held_open("open", path, flags, args);
-    va_end(args);
-    return fd;
-}
-
-int open64(const char *path, int flags, ...)
-{
-    va_list args;
-    va_start(args, flags);
-    int fd = held_open("open64", path, flags, args);
-    va_end(args);
-    return fd;
-}
+int open64(const char *path, int flags, ...) __attribute__((alias("open")));
 
 int ioctl(int fd, unsigned long request, ...)
 {
