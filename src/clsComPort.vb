@@ -32,9 +32,10 @@ Public Class clsComPort
 
     End Sub
 
+    ' Sends nothing while no port is open, as after "No serial ports found".
     Public Sub WriteCR()
 
-        SerialPort.Write(vbCr)
+        If SerialPort.IsOpen Then SerialPort.Write(vbCr)
 
     End Sub
 

@@ -44,9 +44,9 @@ Public Class frmMain
 
                 Timer1.Enabled = True
 
-            ElseIf bolFound Then
+            ElseIf bolFound AndAlso New clsComPort().ComPortAvailable(PortName) Then
 
-                ' Once this copy has opened a port, the first unavailable port met after it starts
+                ' Once this copy has opened a port, the first free port met after it starts
                 ' another copy of this program by its title plus ".exe" and ends the scan.
                 Shell(My.Application.Info.Title & ".exe", AppWinStyle.NormalFocus)
                 Exit For

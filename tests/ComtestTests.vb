@@ -73,17 +73,25 @@ Public Class ComtestTests
         Assert.Equal(Expected, Form.Controls("TextBox1").Text)
     End Sub
 
+    Private Sub ClickText()
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.Controls("TextBox1"), {EventArgs.Empty})
+    End Sub
+
+    ' The held port after the one the program opens starts no copy.
     <Fact>
     Public Sub StartShowsTheVersionAndCloseEndsTheProgramAndFreesItsPort()
         Dim Version = GetType(frmMain).Assembly.GetCustomAttributes(GetType(Reflection.AssemblyInformationalVersionAttribute), False)(0).InformationalVersion
-        Holder.Open(Ports(0))
-        Dim PortTracker = Tracker(Ports(1))
+        Holder.Open(Ports(1))
+        Dim PortTracker = Tracker(Ports(0))
         Dim Program = StartProgram()
         Assert.Equal(13, PortTracker.ReadByte())
-        AssertWindowCloses("Comtest v" & Version & "  " & Ports(1))
+        AssertWindowCloses("Comtest v" & Version & "  " & Ports(0))
         Assert.True(Program.WaitForExit(10000))
         Assert.Equal(0, Program.ExitCode)
-        Assert.True(Free(Ports(1)))
+        Assert.True(Free(Ports(0)))
+        Dim Copies = Process.Start("pgrep", "-f Comtest.exe")
+        Copies.WaitForExit()
+        Assert.Equal(1, Copies.ExitCode)
     End Sub
 
     <Fact>
@@ -112,6 +120,8 @@ Public Class ComtestTests
         Other.Close()
         Assert.Equal("searching for serial ports" & vbCrLf & "No serial ports found", Form.Controls("TextBox1").Text)
         Assert.DoesNotContain("/dev/", Form.Text)
+        ' A click then has no port to send to.
+        ClickText()
     End Sub
 
     <Fact>
@@ -127,7 +137,7 @@ Public Class ComtestTests
     <Fact>
     Public Sub ClickOnTheTextSendsCR()
         Dim Tracker = ScannedTracker()
-        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.Controls("TextBox1"), {EventArgs.Empty})
+        ClickText()
         Assert.Equal(13, Tracker.ReadByte())
     End Sub
 
